@@ -204,6 +204,10 @@ Public NotInheritable Class smsversion1
 
         If Not m_SerialPort.IsOpen Then
             Try
+                m_SerialPort.BaudRate = m_BaudRate
+                m_SerialPort.DataBits = m_DataBits
+                m_SerialPort.Parity = m_Parity
+                m_SerialPort.StopBits = m_StopBits
                 m_SerialPort.Open()
             Catch ex As Exception
                 MsgBox(ex.Message, MsgBoxStyle.Information, "ERROR")
