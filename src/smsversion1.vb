@@ -3,9 +3,9 @@ Public NotInheritable Class smsversion1
 #Region "INITIALIZATION"
 
     Public Enum ReadType
-        ReadAll = 1
-        ReadNewMessage = 2
-        ReadMessage = 3
+        ReadAll = 0
+        ReadNewMessage = 1
+        ReadMessage = 2
     End Enum
 
     Private WithEvents m_SerialPort As System.IO.Ports.SerialPort
