@@ -146,7 +146,7 @@ Module Modem
             args = Fields(command.Substring(equals + 1))
         End If
         Dim number As Integer
-        Dim slot As Boolean = args.Count > 0 AndAlso Integer.TryParse(args(0), number)
+        Dim numeric As Boolean = args.Count > 0 AndAlso Integer.TryParse(args(0), number)
         Select Case name
             Case "AT+CGMI", "AT+CGMM", "AT+CGMR", "AT+CGSN", "AT+CIMI"
                 Answer(Identity(name))
@@ -165,9 +165,9 @@ Module Modem
                 Reply.Append(vbCrLf & String.Join(vbCrLf, lines) & If(lines.Count > 0, vbCrLf, ""))
                 Answer()
             Case "AT+CMGD="
-                If Messages.RemoveAll(Function(x) slot AndAlso x(1) = Storage AndAlso CInt(x(2)) = number) > 0 Then Answer() Else Fail("+CMS ERROR: 321")
+                If Messages.RemoveAll(Function(x) numeric AndAlso x(1) = Storage AndAlso CInt(x(2)) = number) > 0 Then Answer() Else Fail("+CMS ERROR: 321")
             Case "AT+CMGS="
-                If args(0) = "" OrElse Not Text.RegularExpressions.Regex.IsMatch(args(0), "^\+?[0-9]+$") Then
+                If Not Text.RegularExpressions.Regex.IsMatch(args(0), "^\+?[0-9]+$") Then
                     Fail("+CMS ERROR: 304")
                 Else
                     SendTo = args(0) : Body.Clear()
@@ -178,7 +178,7 @@ Module Modem
             Case "AT+CPBR="
                 If args(0) = "?" Then
                     Answer("+CPBR: (1-" & BookSize & "),40,18")
-                ElseIf Not slot OrElse number < 1 OrElse number > BookSize Then
+                ElseIf Not numeric OrElse number < 1 OrElse number > BookSize Then
                     Fail("+CME ERROR: 21")
                 ElseIf Not Book.ContainsKey(number) Then
                     Fail("+CME ERROR: 22")
@@ -187,7 +187,7 @@ Module Modem
                     Answer("+CPBR: " & number & ",""" & e(0) & """," & e(1) & ",""" & e(2) & """")
                 End If
             Case "AT+CPBW="
-                If slot AndAlso number >= 1 AndAlso number <= BookSize AndAlso args.Count = 4 Then
+                If numeric AndAlso number >= 1 AndAlso number <= BookSize AndAlso args.Count = 4 Then
                     Book(number) = {args(1), args(2), args(3)} : Answer()
                 Else
                     Fail("+CME ERROR: 21")
