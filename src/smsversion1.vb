@@ -588,17 +588,10 @@ Public NotInheritable Class smsversion1
 
     Public Function WritePhoneBook(ByVal ContactNo As String, ByVal ContactName As String) As Boolean
 
-        Dim PosiblePosition As String = 0
-
         If Me.IsOpen Then
 
-            If TotalPhoneBookCount <> 0 Then
-                ' The new entry goes into the slot after the count from the last ReadPhoneBook, so
-                ' 12 gives slot 13. With no prior read the slot is 0.
-                PosiblePosition = Val(TotalPhoneBookCount + 1)
-            End If
-
-            m_SerialPort.Write("AT+CPBW=" & CLng(PosiblePosition) & ",""" & AtParameter(ContactNo) & """,128,""" & AtParameter(ContactName) & """" & Chr(13))
+            ' The slot is left out, so the modem writes the new entry into its first free slot.
+            m_SerialPort.Write("AT+CPBW=,""" & AtParameter(ContactNo) & """,128,""" & AtParameter(ContactName) & """" & Chr(13))
             System.Threading.Thread.Sleep(50)
             receivedData = m_SerialPort.ReadExisting
 
@@ -633,6 +626,8 @@ Public NotInheritable Class smsversion1
             System.Threading.Thread.Sleep(50)
             receivedData = m_SerialPort.ReadExisting
             Dim PBCount() As String = Split(receivedData, "-")
+            ' Without a range, as when the modem answers ERROR, nothing is read.
+            If UBound(PBCount) < 1 Then Return False
             ' A reply such as +CPBR: (1-250),40,18 gives "250" here, the highest slot number.
             Dim RangeToNum() As String = Split(PBCount(1), ")")
             'Must Have Dim 
@@ -663,6 +658,9 @@ Public NotInheritable Class smsversion1
                         Else
                             temp = Split(result(1), ",")
                         End If
+                        ' An empty slot answers only OK, and a cut-off reply has fewer fields:
+                        ' neither is added.
+                        If temp.Length < 4 Then Continue For
 
                         For countV1 As Long = 0 To result.Length - 1
                             'Assign
@@ -676,8 +674,7 @@ Public NotInheritable Class smsversion1
                         Next
                     End If
 
-                    ' Every slot read is added, so TotalPhoneBookCount counts slots read, not only
-                    ' filled ones.
+                    ' Only slots with an entry are added, so TotalPhoneBookCount counts filled slots.
                     StorePhoneBookID.Add(tempID)
                     StorePhoneBookName.Add(tempName)
                     StorePhoneBookMobileNo.Add(tempMobileNo)
@@ -685,6 +682,7 @@ Public NotInheritable Class smsversion1
                     TotalPhoneBookCount = TotalPhoneBookCount + 1
 
                 Next
+                Return True
 
             End If
 

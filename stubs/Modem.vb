@@ -181,12 +181,14 @@ Module Modem
                 ElseIf Not numeric OrElse number < 1 OrElse number > BookSize Then
                     Fail("+CME ERROR: 21")
                 ElseIf Not Book.ContainsKey(number) Then
-                    Fail("+CME ERROR: 22")
+                    Answer()
                 Else
                     Dim e() As String = Book(number)
                     Answer("+CPBR: " & number & ",""" & e(0) & """," & e(1) & ",""" & e(2) & """")
                 End If
             Case "AT+CPBW="
+                ' With the slot left out, the entry goes into the first free slot.
+                If args(0) = "" Then number = Enumerable.Range(1, BookSize).FirstOrDefault(Function(n) Not Book.ContainsKey(n)) : numeric = True
                 If numeric AndAlso number >= 1 AndAlso number <= BookSize AndAlso args.Count = 4 Then
                     Book(number) = {args(1), args(2), args(3)} : Answer()
                 Else

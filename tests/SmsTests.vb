@@ -33,6 +33,7 @@ Public Class SmsTests
             bench.Sms.OpenSerialPort()
             Assert.True(bench.Sms.IsOpen())
             Assert.Equal("", bench.Sms.ModelInfo)
+            Assert.False(bench.Sms.ReadPhoneBook())
         End Using
     End Sub
 
@@ -111,17 +112,20 @@ Public Class SmsTests
     <Fact>
     Public Sub PhoneBookReadAndWrite()
         Using bench As New Bench()
-            Assert.False(bench.Sms.WritePhoneBook("+15550110", "Erin"))
-            bench.Sms.ReadPhoneBook()
-            Assert.Equal(3, bench.Sms.PhoneBookCount())
+            ' Entries go into the first free slot: 4, then 6. Empty slots are skipped.
+            Assert.True(bench.Sms.WritePhoneBook("+15550104", "Dave"))
+            Assert.True(bench.Sms.ReadPhoneBook())
+            Assert.Equal(6, bench.Sms.PhoneBookCount())
             Assert.Equal("2", bench.Sms.ContactID(1))
             Assert.Equal("Bob", bench.Sms.ContactName(1))
             Assert.Equal("5550102", bench.Sms.ContactNumber(1))
-            Assert.True(bench.Sms.WritePhoneBook("+15550106", "Dave"))
-            bench.Sms.ReadPhoneBook()
-            Assert.Equal(4, bench.Sms.PhoneBookCount())
             Assert.Equal("Dave", bench.Sms.ContactName(3))
-            Assert.Equal("+15550106", bench.Sms.ContactNumber(3))
+            Assert.True(bench.Sms.WritePhoneBook("+15550106", "Frank"))
+            bench.Sms.ReadPhoneBook()
+            Assert.Equal({"1", "2", "3", "4", "5", "6", "7"}, Enumerable.Range(0, 7).Select(Function(i) bench.Sms.ContactID(i)))
+            Assert.Equal("Frank", bench.Sms.ContactName(5))
+            Assert.Equal("+15550106", bench.Sms.ContactNumber(5))
+            Assert.Equal("Grace", bench.Sms.ContactName(6))
         End Using
     End Sub
 
