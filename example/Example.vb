@@ -31,10 +31,10 @@ Module Example
                 Next
             Case "delete"
                 sms.ReadInbox()
-                sms.InboxDelete(CInt(args(2)))
+                Console.WriteLine("Deleted: " & sms.InboxDelete(CInt(args(2))))
             Case "clear"
                 sms.ReadInbox()
-                sms.InboxClear()
+                Console.WriteLine("Cleared: " & sms.InboxClear())
             Case "contacts"
                 If args.Length > 2 Then sms.ReadPhoneBook(args(2)) Else sms.ReadPhoneBook()
                 Console.WriteLine("Contacts: " & sms.PhoneBookCount())

@@ -106,18 +106,18 @@ Public NotInheritable Class smsversion1
 
     ''' <summary>
     ''' Maps a modem storage index to its position in m_InboxIndex, returned as a string. With
-    ''' {"3","7"}, "7" gives "1". An index that is not in the list gives "0", the first position.
+    ''' {"3","7"}, "7" gives "1". An index that is not in the list gives "-1".
     ''' </summary>
     Private Function FindSMSIndex(ByVal Index As String) As String
 
-        Dim result As String = 0
+        Dim result As String = -1
         Dim count As Long = 0
 
         For count = 0 To (m_InboxIndex.Count - 1)
             If Index = m_InboxIndex.Item(count) Then
                 Return CType(count, String)
             End If
-            result = 0
+            result = -1
         Next
         Return result
 
@@ -134,11 +134,14 @@ Public NotInheritable Class smsversion1
                 m_SerialPort.Write("AT+CMGD=" & m_InboxIndex.Item(count) & Chr(13))
             Next
             Me.AboutME()
+            Return True
         End If
     End Function
 
     Public Function InboxDelete(ByVal SMSIndex As Int32) As Boolean
         If Me.IsOpen() Then
+            ' An index that the last ReadInbox did not list deletes nothing.
+            If FindSMSIndex(SMSIndex) < 0 Then Return False
             System.Threading.Thread.Sleep(200)
             ' Sends a bare line end before the delete command.
             m_SerialPort.WriteLine(vbCr)
@@ -148,6 +151,7 @@ Public NotInheritable Class smsversion1
             System.Threading.Thread.Sleep(200)
             m_SerialPort.WriteLine(vbCr)
             receivedData = m_SerialPort.ReadExisting()
+            Return UBound(Split(receivedData, "ERROR")) = 0
         End If
     End Function
 
@@ -417,6 +421,7 @@ Public NotInheritable Class smsversion1
             End While
 
             Me.AboutME()
+            Return True
         Else
             MsgBox("Invalid Port!Make sure your port is available", MsgBoxStyle.Information, "ERROR PORT")
             Exit Function

@@ -61,7 +61,7 @@ Public Class SmsTests
     <Fact>
     Public Sub ReadInboxByTypeAndMemory()
         Using bench As New Bench()
-            bench.Sms.ReadInbox(smsversion1.ReadType.ReadNewMessage)
+            Assert.True(bench.Sms.ReadInbox(smsversion1.ReadType.ReadNewMessage))
             Assert.Equal({"2", "5", "8"}, Listed(bench.Sms))
             Assert.Equal("REC UNREAD", bench.Sms.InboxReadStatusType(0))
             Assert.Equal("Call me back", bench.Sms.InboxReadTextMessage(0))
@@ -83,7 +83,7 @@ Public Class SmsTests
     <Fact>
     Public Sub ReadInboxOnAClosedPortIsEmpty()
         Using bench As New Bench(False)
-            bench.Sms.ReadInbox()
+            Assert.False(bench.Sms.ReadInbox())
             Assert.Equal(0, bench.Sms.InboxReadCount)
             Assert.Equal({"ERROR PORT"}, bench.Boxes)
         End Using
@@ -93,7 +93,8 @@ Public Class SmsTests
     Public Sub InboxDeleteRemovesThatMessageOnly()
         Using bench As New Bench()
             bench.Sms.ReadInbox()
-            bench.Sms.InboxDelete(3)
+            Assert.False(bench.Sms.InboxDelete(4))
+            Assert.True(bench.Sms.InboxDelete(3))
             bench.Sms.ReadInbox()
             Assert.Equal({"1", "2", "5", "6"}, Listed(bench.Sms))
         End Using
@@ -103,7 +104,7 @@ Public Class SmsTests
     Public Sub InboxClearRemovesWhatTheLastReadListed()
         Using bench As New Bench()
             bench.Sms.ReadInbox()
-            bench.Sms.InboxClear()
+            Assert.True(bench.Sms.InboxClear())
             bench.Sms.ReadInbox()
             Assert.Equal({"6", "8"}, Listed(bench.Sms))
         End Using
