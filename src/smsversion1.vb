@@ -274,7 +274,7 @@ Public NotInheritable Class smsversion1
         Select Case ATCommand
             Case "AT+COPS?"
                 strArray1 = Split(receivedData, """")
-                If strArray1.Count <> False Then
+                If strArray1.Count > 1 Then
                     strInfo = Replace(strArray1(1), Chr(13), "")
                     Return strInfo
                 End If

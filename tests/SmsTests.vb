@@ -33,6 +33,7 @@ Public Class SmsTests
             bench.Sms.OpenSerialPort()
             Assert.True(bench.Sms.IsOpen())
             Assert.Equal("", bench.Sms.ModelInfo)
+            Assert.Null(bench.Sms.Network)
             Assert.False(bench.Sms.ReadPhoneBook())
         End Using
     End Sub
