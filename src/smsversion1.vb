@@ -261,8 +261,8 @@ Public NotInheritable Class smsversion1
     Private Function GetModemInfo(ByVal ATCommand As String) As String
 
         Dim strInfo As String
-        Dim strArray() As String
-        Dim strArray1() As String
+        Dim pieces() As String
+        Dim quoted() As String
         strInfo = Nothing
 
         ' Only what arrives within 100 ms is read, so a slower reply is partly or wholly missed.
@@ -273,9 +273,9 @@ Public NotInheritable Class smsversion1
         ' 0,0,"Operator",2 that is element 1, Operator.
         Select Case ATCommand
             Case "AT+COPS?"
-                strArray1 = Split(receivedData, """")
-                If strArray1.Count > 1 Then
-                    strInfo = Replace(strArray1(1), Chr(13), "")
+                quoted = Split(receivedData, """")
+                If quoted.Count > 1 Then
+                    strInfo = Replace(quoted(1), Chr(13), "")
                     Return strInfo
                 End If
             Case Else
@@ -284,7 +284,7 @@ Public NotInheritable Class smsversion1
                 receivedData = Replace(receivedData, "^BOOT:", Chr(13))
                 receivedData = Replace(receivedData, ",", Chr(13))
                 receivedData = Replace(receivedData, "^RSSI:", Chr(13))
-                strArray = Split(receivedData, Chr(13))
+                pieces = Split(receivedData, Chr(13))
 
                 Dim count As Long = 0
                 Dim MyLen As Long
@@ -292,14 +292,14 @@ Public NotInheritable Class smsversion1
                 Dim OutString As String
                 Dim SearchResult As Long = 0
 
-                For count = 0 To strArray.Count - 1
-                    MyLen = Len(strArray(count))
+                For count = 0 To pieces.Count - 1
+                    MyLen = Len(pieces(count))
                     If MyLen > HowLong Then
                         HowLong = MyLen
                         SearchResult = count
                     End If
                 Next
-                OutString = Trim(Replace(strArray(SearchResult), Chr(13), ""))
+                OutString = Trim(Replace(pieces(SearchResult), Chr(13), ""))
                 ' Drops the first character. After splitting on CR, that is the LF that followed
                 ' it.
                 OutString = Mid(OutString, 2, Len(OutString))
@@ -396,10 +396,10 @@ Public NotInheritable Class smsversion1
 
                 ' The text is cut at the first "OK", the first "ERROR" and the first LF, which
                 ' removes the final result code. It also cuts a body that contains those words.
-                Dim ok() As String = Split(tempTextMessage, "OK")
-                Dim fix() As String = Split(ok(0), "ERROR")
-                Dim dev() As String = Split(fix(0), vbLf)
-                tempTextMessage = dev(0)
+                Dim okParts() As String = Split(tempTextMessage, "OK")
+                Dim errorParts() As String = Split(okParts(0), "ERROR")
+                Dim lines() As String = Split(errorParts(0), vbLf)
+                tempTextMessage = lines(0)
 
                 m_InboxDateTimeList.Add(tempDateTime)
                 m_InboxMobileNoList.Add(tempMobileNo)
@@ -667,7 +667,7 @@ Public NotInheritable Class smsversion1
                         ' neither is added.
                         If temp.Length < 4 Then Continue For
 
-                        For countV1 As Long = 0 To result.Length - 1
+                        For resultIndex As Long = 0 To result.Length - 1
                             'Assign
                             tempID = temp(0)
                             tempName = temp(3)
