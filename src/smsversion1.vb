@@ -110,16 +110,14 @@ Public NotInheritable Class smsversion1
     ''' </summary>
     Private Function FindSMSIndex(ByVal Index As String) As String
 
-        Dim result As String = -1
         Dim count As Long = 0
 
         For count = 0 To (m_InboxIndex.Count - 1)
             If Index = m_InboxIndex.Item(count) Then
-                Return CType(count, String)
+                Return count
             End If
-            result = -1
         Next
-        Return result
+        Return -1
 
     End Function
 
@@ -260,10 +258,8 @@ Public NotInheritable Class smsversion1
 
     Private Function GetModemInfo(ByVal ATCommand As String) As String
 
-        Dim strInfo As String
         Dim pieces() As String
         Dim quoted() As String
-        strInfo = Nothing
 
         ' Only what arrives within 100 ms is read, so a slower reply is partly or wholly missed.
         m_SerialPort.Write(ATCommand & Chr(13))
@@ -275,8 +271,7 @@ Public NotInheritable Class smsversion1
             Case "AT+COPS?"
                 quoted = Split(receivedData, """")
                 If quoted.Count > 1 Then
-                    strInfo = Replace(quoted(1), Chr(13), "")
-                    Return strInfo
+                    Return Replace(quoted(1), Chr(13), "")
                 End If
             Case Else
                 ' Unsolicited ^BOOT and ^RSSI lines and commas are turned into line breaks, and
@@ -369,11 +364,11 @@ Public NotInheritable Class smsversion1
                 day = Mid(m_StrMessageArray(5), 1, 8)
                 day = FormatDateTime(day, DateFormat.LongTime)
 
-                tempIndex = (m_StrMessageArray(0))
+                tempIndex = m_StrMessageArray(0)
                 tempRecordType = Replace(m_StrMessageArray(1), """", "")
                 tempMobileNo = Replace(m_StrMessageArray(2), """", "")
 
-                tempDateTime = Replace((m_StrMessageArray(4)), """", "")
+                tempDateTime = Replace(m_StrMessageArray(4), """", "")
                 tempDateTime = tempDateTime & " " & day
 
                 ' temp(1) is the first line after the header, which is the start of the message
@@ -452,7 +447,7 @@ Public NotInheritable Class smsversion1
     Default Public ReadOnly Property InboxReadPhone(ByVal Number As Long) As String
         Get
             If Me.IsLicensed Then
-                Return CType(m_InboxMobileNoList(Number), String)
+                Return m_InboxMobileNoList(Number)
             Else
                 Return "NOT AVAILABLE IN TRIAL VERSION"
             End If
@@ -462,13 +457,13 @@ Public NotInheritable Class smsversion1
 
     Public ReadOnly Property InboxReadStatusType(ByVal Number As Long) As String
         Get
-            Return CType(m_InboxRecordType(Number), String)
+            Return m_InboxRecordType(Number)
         End Get
     End Property
 
     Public ReadOnly Property InboxReadTextMessage(ByVal Number As Long) As String
         Get
-            Return CType(m_InboxTextMessageList(Number), String)
+            Return m_InboxTextMessageList(Number)
         End Get
     End Property
 
@@ -483,13 +478,13 @@ Public NotInheritable Class smsversion1
 
     Public ReadOnly Property InboxReadDateTime(ByVal Number As Long) As String
         Get
-            Return CType(m_InboxDateTimeList(Number), String)
+            Return m_InboxDateTimeList(Number)
         End Get
     End Property
 
     Public ReadOnly Property InboxReadSMSIndex(ByVal NUMBER As Long) As String
         Get
-            Return CType(m_InboxIndex.Item(NUMBER), String)
+            Return m_InboxIndex.Item(NUMBER)
         End Get
     End Property
 
@@ -643,7 +638,7 @@ Public NotInheritable Class smsversion1
             Dim tempMobileNo As String = ""
 
             If IsNumeric(RangeToNum(0)) Then
-                Dim convertedMaxRange As Long = CType(RangeToNum(0), Long)
+                Dim convertedMaxRange As Long = RangeToNum(0)
                 ' Slots are read one by one from 1, and the loop stops at the first +CME ERROR.
                 For counter As Long = 1 To convertedMaxRange
                     m_SerialPort.Write("AT+CPBR=" & counter & vbCr)
@@ -672,9 +667,7 @@ Public NotInheritable Class smsversion1
                             tempID = temp(0)
                             tempName = temp(3)
                             tempName = Replace(tempName, """", "")
-                            Dim fix() As String = Nothing
-                            fix = Split(tempName, vbCr)
-                            tempName = fix(0)
+                            tempName = Split(tempName, vbCr)(0)
                             tempMobileNo = Replace(temp(1), """", "")
                         Next
                     End If
