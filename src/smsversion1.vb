@@ -129,7 +129,7 @@ Public NotInheritable Class smsversion1
             For count = 0 To m_InboxIndex.Count - 1
                 ' Only indexes seen by the last ReadInbox are deleted. Messages that arrived later
                 ' stay.
-                m_SerialPort.Write("AT+CMGD=" & m_InboxIndex.Item(count) & Chr(13))
+                m_SerialPort.Write("AT+CMGD=" & m_InboxIndex.Item(count) & vbCr)
             Next
             Me.AboutME()
             Return True
@@ -145,7 +145,7 @@ Public NotInheritable Class smsversion1
             m_SerialPort.WriteLine(vbCr)
             ' The index comes from the list filled by the last ReadInbox, so ReadInbox must run
             ' first. A delete flag of 0 removes only that one message.
-            m_SerialPort.Write("AT+CMGD=" & m_InboxIndex(FindSMSIndex(SMSIndex)) & ", 0 " & Chr(13))
+            m_SerialPort.Write("AT+CMGD=" & m_InboxIndex(FindSMSIndex(SMSIndex)) & ", 0 " & vbCr)
             System.Threading.Thread.Sleep(200)
             m_SerialPort.WriteLine(vbCr)
             receivedData = m_SerialPort.ReadExisting()
@@ -160,19 +160,19 @@ Public NotInheritable Class smsversion1
 
             ' Text mode must be set before CMGS. The pauses give the modem time to answer before
             ' the body is written.
-            m_SerialPort.WriteLine("AT+CMGF=1" & Chr(13))
+            m_SerialPort.WriteLine("AT+CMGF=1" & vbCr)
             System.Threading.Thread.Sleep(200)
-            m_SerialPort.WriteLine("AT+CMGS=""" & AtParameter(DestinationNo) & """" & Chr(13))
+            m_SerialPort.WriteLine("AT+CMGS=""" & AtParameter(DestinationNo) & """" & vbCr)
             System.Threading.Thread.Sleep(200)
 
             'You can Check if the Component is REGISTERED or not.
             If Me.IsLicensed Then
                 ' Ctrl-Z (26) ends a text-mode message body and Esc (27) cancels it, so both are
                 ' stripped from the user text. Only the trailing Chr(26) submits the message.
-                m_SerialPort.Write(Replace(Replace(TextMessage, Chr(26), ""), Chr(27), "") & Chr(13) & Chr(10) & Chr(26))
+                m_SerialPort.Write(Replace(Replace(TextMessage, Chr(26), ""), Chr(27), "") & vbCrLf & Chr(26))
             Else
                 ' In trial mode, fixed footer text is sent before the message body.
-                m_SerialPort.Write("Powered by : Sam Harlow [sam.harlow@mail.example]" & Replace(Replace(TextMessage, Chr(26), ""), Chr(27), "") & Chr(13) & Chr(10) & Chr(26))
+                m_SerialPort.Write("Powered by : Sam Harlow [sam.harlow@mail.example]" & Replace(Replace(TextMessage, Chr(26), ""), Chr(27), "") & vbCrLf & Chr(26))
             End If
 
             System.Threading.Thread.Sleep(200)
@@ -262,7 +262,7 @@ Public NotInheritable Class smsversion1
         Dim quoted() As String
 
         ' Only what arrives within 100 ms is read, so a slower reply is partly or wholly missed.
-        m_SerialPort.Write(ATCommand & Chr(13))
+        m_SerialPort.Write(ATCommand & vbCr)
         System.Threading.Thread.Sleep(100)
         receivedData = m_SerialPort.ReadExisting
         ' In the COPS reply the operator name is the first quoted field. For +COPS:
@@ -271,15 +271,15 @@ Public NotInheritable Class smsversion1
             Case "AT+COPS?"
                 quoted = Split(receivedData, """")
                 If quoted.Count > 1 Then
-                    Return Replace(quoted(1), Chr(13), "")
+                    Return Replace(quoted(1), vbCr, "")
                 End If
             Case Else
                 ' Unsolicited ^BOOT and ^RSSI lines and commas are turned into line breaks, and
                 ' the longest piece is taken as the answer.
-                receivedData = Replace(receivedData, "^BOOT:", Chr(13))
-                receivedData = Replace(receivedData, ",", Chr(13))
-                receivedData = Replace(receivedData, "^RSSI:", Chr(13))
-                pieces = Split(receivedData, Chr(13))
+                receivedData = Replace(receivedData, "^BOOT:", vbCr)
+                receivedData = Replace(receivedData, ",", vbCr)
+                receivedData = Replace(receivedData, "^RSSI:", vbCr)
+                pieces = Split(receivedData, vbCr)
 
                 Dim count As Long = 0
                 Dim MyLen As Long
@@ -294,7 +294,7 @@ Public NotInheritable Class smsversion1
                         SearchResult = count
                     End If
                 Next
-                OutString = Trim(Replace(pieces(SearchResult), Chr(13), ""))
+                OutString = Trim(Replace(pieces(SearchResult), vbCr, ""))
                 ' Drops the first character. After splitting on CR, that is the LF that followed
                 ' it.
                 OutString = Mid(OutString, 2, Len(OutString))
@@ -308,11 +308,11 @@ Public NotInheritable Class smsversion1
         ' 0 reads all, 1 unread and 2 read messages. Any other value leaves ReadAT empty.
         Select Case ReadTypes
             Case 0 'ReadAll
-                ReadAT = "AT+CMGL=""ALL""" & Chr(13)
+                ReadAT = "AT+CMGL=""ALL""" & vbCr
             Case 1
-                ReadAT = "AT+CMGL=""REC UNREAD""" & Chr(13)
+                ReadAT = "AT+CMGL=""REC UNREAD""" & vbCr
             Case 2
-                ReadAT = "AT+CMGL=""REC READ""" & Chr(13)
+                ReadAT = "AT+CMGL=""REC READ""" & vbCr
         End Select
 
         ' The lists are cleared before the port check, so a failed read leaves them empty with a
@@ -326,10 +326,10 @@ Public NotInheritable Class smsversion1
 
         If Me.IsOpen() Then
             With m_SerialPort
-                .Write("AT+CPMS = """ & AtParameter(Me.InboxMemoryType) & """" & Chr(13))
+                .Write("AT+CPMS = """ & AtParameter(Me.InboxMemoryType) & """" & vbCr)
                 System.Threading.Thread.Sleep(200)
                 receivedData = .ReadExisting()
-                .Write("AT+CMGF=1" & Chr(13))
+                .Write("AT+CMGF=1" & vbCr)
                 System.Threading.Thread.Sleep(200)
                 receivedData = .ReadExisting
                 ' This second read discards whatever came late from CMGF, so the CMGL reply starts
@@ -591,7 +591,7 @@ Public NotInheritable Class smsversion1
         If Me.IsOpen Then
 
             ' The slot is left out, so the modem writes the new entry into its first free slot.
-            m_SerialPort.Write("AT+CPBW=,""" & AtParameter(ContactNo) & """,128,""" & AtParameter(ContactName) & """" & Chr(13))
+            m_SerialPort.Write("AT+CPBW=,""" & AtParameter(ContactNo) & """,128,""" & AtParameter(ContactName) & """" & vbCr)
             System.Threading.Thread.Sleep(50)
             receivedData = m_SerialPort.ReadExisting
 
